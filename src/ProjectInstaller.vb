@@ -1,0 +1,14 @@
+''' <summary>
+''' Installs the RSWatcher service to run as LocalSystem and start automatically.
+''' </summary>
+Public Class ProjectInstaller
+
+    Public Sub New()
+        MyBase.New()
+
+        'This call is required by the Component Designer.
+        InitializeComponent()
+
+    End Sub
+
+End Class
