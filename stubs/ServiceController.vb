@@ -37,10 +37,10 @@ Public Class ServiceController
     End Sub
 
     Public Sub WaitForStatus(ByVal desiredStatus As ServiceControllerStatus)
-        Refresh()
-        Do While state.Value <> desiredStatus
-            Threading.Thread.Sleep(250)
+        Do
             Refresh()
+            If state.Value = desiredStatus Then Exit Sub
+            Threading.Thread.Sleep(250)
         Loop
     End Sub
 
