@@ -44,7 +44,7 @@ Public Class Service1
         ' A past date, so the first 3 AM tick after starting may stop the service.
         lastStopDate = Date.Parse("1/1/2008")
         Timer1.Interval = 60000
-        Timer1.AutoReset = True
+        Timer1.AutoReset = False
         Timer1.Enabled = True
     End Sub
 
@@ -102,7 +102,7 @@ Public Class Service1
             ' Any tick within the 3 AM hour qualifies; lastStopDate limits it to one stop per day.
             If Date.Now.Hour = 3 Then
                 ds.Stop()
-                ds.WaitForStatus(ServiceControllerStatus.Stopped)
+                ds.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
                 lastStopDate = Date.Now
                 EventLog1.WriteEntry("Recruit Studio Data Service Scheduled Stop")
             End If
@@ -126,7 +126,7 @@ Public Class Service1
             ' and the tick after (2) restarts.
             If timerEvents > 1 Then
                 ds.Start()
-                ds.WaitForStatus(ServiceControllerStatus.Running)
+                ds.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
                 timerInterval = 60000
                 timerEvents = 0
                 EventLog1.WriteEntry("Recruit Studio Data Service Started")

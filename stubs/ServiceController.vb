@@ -36,10 +36,12 @@ Public Class ServiceController
         WriteState(ServiceControllerStatus.Stopped)
     End Sub
 
-    Public Sub WaitForStatus(ByVal desiredStatus As ServiceControllerStatus)
+    Public Sub WaitForStatus(ByVal desiredStatus As ServiceControllerStatus, ByVal timeout As TimeSpan)
+        Dim deadline = Date.UtcNow + timeout
         Do
             Refresh()
             If state.Value = desiredStatus Then Exit Sub
+            If Date.UtcNow >= deadline Then Throw New System.ServiceProcess.TimeoutException(ServiceName & " is not " & desiredStatus.ToString() & " after " & timeout.ToString())
             Threading.Thread.Sleep(250)
         Loop
     End Sub

@@ -63,6 +63,26 @@ Public Class WatchTests
         TimeZoneInfo.ClearCachedData()
     End Sub
 
+    ' Starts the watcher and ticks once, on a thread of its own, against a data service played from
+    ' another process behind the pipe services/RSDBService1: it answers the first read of its state
+    ' with first, takes the request, then answers every read with after. The tick must end within a
+    ' minute; returns the one entry it logged.
+    Private Function LoggedByATickAgainstDataServiceStuckIn(ByVal first As String, ByVal after As String) As String
+        Install("RSDBService1", first)
+        Dim pipe = IO.Path.Combine("services", "RSDBService1")
+        IO.File.Delete(pipe)
+        Process.Start("mkfifo", pipe).WaitForExit()
+        Dim dataService = Process.Start("sh", String.Format("-c ""echo {1} > {0}; read r < {0}; while echo {2} > {0}; do sleep 0.05; done""", pipe, first, after))
+        Start()
+        Dim ticking As New Threading.Thread(AddressOf Tick)
+        ticking.IsBackground = True
+        ticking.Start()
+        Dim ended = ticking.Join(TimeSpan.FromMinutes(1))
+        dataService.Kill()
+        Assert.True(ended)
+        Return Logged().Single().Message
+    End Function
+
     <Fact>
     Public Sub StartSetsTheMinuteTimerGoing()
         Start()
@@ -89,6 +109,11 @@ Public Class WatchTests
     End Sub
 
     <Fact>
+    Public Sub DataServiceThatNeverRunsTimesTheStartOutAndLogsIt()
+        Assert.Contains("StartService System.ServiceProcess.TimeoutException", LoggedByATickAgainstDataServiceStuckIn("Stopped", "StartPending"))
+    End Sub
+
+    <Fact>
     Public Sub RunningDataServiceIsStoppedInThe3AMHourAndStartedOnTheNextTick()
         Install("RSDBService1", "Running")
         SetHour(3)
@@ -98,6 +123,12 @@ Public Class WatchTests
         Tick()
         Assert.Equal("Running", State())
         Assert.Equal({"Recruit Studio Data Service Scheduled Stop", "Recruit Studio Data Service Started"}, Logged().Select(Function(e) e.Message))
+    End Sub
+
+    <Fact>
+    Public Sub DataServiceThatNeverStopsTimesTheScheduledStopOutAndLogsIt()
+        SetHour(3)
+        Assert.Contains("CheckStopTime System.ServiceProcess.TimeoutException", LoggedByATickAgainstDataServiceStuckIn("Running", "StopPending"))
     End Sub
 
     <Fact>
