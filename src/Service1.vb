@@ -3,7 +3,7 @@ Imports System.Timers
 Imports Microsoft.Win32
 
 Public Class Service1
-    Private ds As New ServiceController
+    Private dataService As New ServiceController
     Private sqlService As ServiceController
     Private lastStopDate As DateTime
     Private timerEvents As Integer = 1
@@ -63,11 +63,11 @@ Public Class Service1
         End Try
 
         Try
-            ds.ServiceName = "RSDBService1"
+            dataService.ServiceName = "RSDBService1"
             ' Status is cached by the controller, so refresh before reading it.
-            ds.Refresh()
+            dataService.Refresh()
 
-            Select Case ds.Status
+            Select Case dataService.Status
                 Case ServiceControllerStatus.Running
                     CheckStopTime()
 
@@ -101,8 +101,8 @@ Public Class Service1
             End If
             ' Any tick within the 3 AM hour qualifies; lastStopDate limits it to one stop per day.
             If Date.Now.Hour = 3 Then
-                ds.Stop()
-                ds.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
+                dataService.Stop()
+                dataService.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
                 lastStopDate = Date.Now
                 EventLog1.WriteEntry("Recruit Studio Data Service Scheduled Stop")
             End If
@@ -125,8 +125,8 @@ Public Class Service1
             ' After a start timerEvents is 0; a stop seen on the next tick (1) waits 10 minutes,
             ' and the tick after (2) restarts.
             If timerEvents > 1 Then
-                ds.Start()
-                ds.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
+                dataService.Start()
+                dataService.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
                 timerInterval = 60000
                 timerEvents = 0
                 EventLog1.WriteEntry("Recruit Studio Data Service Started")
