@@ -96,7 +96,7 @@ Public Class Service1
     End Sub
     Private Sub CheckStopTime()
         Try
-            If Date.Compare(lastStopDate.Date, Date.Today.Date) = 0 Then
+            If Date.Compare(lastStopDate.Date, Date.Today) = 0 Then
                 Exit Sub
             End If
             ' Any tick within the 3 AM hour qualifies; lastStopDate limits it to one stop per day.
